@@ -107,6 +107,23 @@ Public Class Form1Tests
         Assert.True(File.Exists(Dir & "REPETIDOS/{" & route & "-NORTHSTAR 2026.12.14.10.20.30fin_de_dia}.sfa"))
     End Sub
 
+    <Fact>
+    Public Sub SalirAsksFirstAndNoKeepsTheProgram()
+        Dim caption As String = Nothing
+        Dim answer As New Timer With {.Interval = 100}
+        AddHandler answer.Tick, Sub()
+                                    Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot Form)
+                                    If box Is Nothing Then Return
+                                    answer.Stop()
+                                    caption = box.Text
+                                    box.Controls.OfType(Of Button)().First(Function(b) b.Text = "No").PerformClick()
+                                End Sub
+        answer.Start()
+        CType(Form.Controls("btnExit"), Button).PerformClick()
+        Assert.Equal("eSFA Document Process", caption)
+        Assert.True(Form.Visible)
+    End Sub
+
     Private Sub AddInvoice(entry As Integer, series As String, number As Integer)
         Sql("INSERT INTO [eSFA].[dbo].[T_INVOICE] ([DOC_ENTRY], [SYSTEM_COMPANY_ID], [DOC_NUM], [DOC_DATE], [DOC_TOTAL], [SERIES]) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
             entry, "NORTHSTAR", number, New DateTime(2026, 12, 14, 10, 20, 30), 1234.5D, series)
