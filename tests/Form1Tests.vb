@@ -1,4 +1,5 @@
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports eSFADocUploader
 
 ' Each test shows Form1 as the program does, in a fresh watched folder, and waits for its runs
@@ -31,7 +32,7 @@ Public Class Form1Tests
     Public Sub StartedFormWatchesItsFolder()
         Assert.Equal("eSFADocsUploader - " & Dir, Form.Text)
         Assert.True(Directory.Exists(Dir & "REPETIDOS"))
-        Assert.False(Form.Controls("btnUpload").Visible)
+        Assert.True(Form.Controls("btnUpload").Visible)
         Assert.Equal(1000, Form.Tprocesar.Interval)
 
         File.WriteAllText(Dir & "{X-1}.dll", "")
@@ -56,7 +57,8 @@ Public Class Form1Tests
         File.WriteAllBytes(Dir & "a$b$c$" & series & "$1.dll", Encoding.GetEncoding(28591).GetBytes("Telefónica" & vbCrLf & "Móviles" & vbLf))
         File.WriteAllText(Dir & "{" & series & "-2}.dll", "Teléfono")
         File.WriteAllText(Dir & "{" & series & "-3}.dll", "none")
-        WaitForRun()
+        File.Delete("errores.txt")
+        CType(Form.Controls("btnUpload"), Button).PerformClick()
 
         Assert.Contains("Proceso finalizado, Archivos Cargados: 2", Log())
         Assert.Equal({"{" & series & "-3}.dll"}, Directory.GetFiles(Dir).Select(Function(f) Path.GetFileName(f)))
@@ -66,6 +68,8 @@ Public Class Form1Tests
         Assert.Equal(New DateTime(2026, 12, 14, 10, 20, 30), docs.Rows(0)("DOC_DATE"))
         Assert.Equal(1234.5D, CDec(docs.Rows(0)("DOC_TOTAL")))
         Assert.Equal("Teléfono", docs.Rows(1)("PRINTED_DOC"))
+        ' With inDebug, each insert's SQL text is appended to errores.txt.
+        Assert.Equal(2, Regex.Matches(File.ReadAllText("errores.txt"), "INSERT INTO \[eSFA_Docs\]\.\[dbo\]\.\[T_INVOICE_DOC\]").Count)
     End Sub
 
     <Fact>
