@@ -89,23 +89,23 @@ Public Class Form1Tests
     <Fact>
     Public Sub EndOfDayFilesAreInsertedOnceAndRepeatsMoved()
         Dim route = "9" & Stamp, special = "RUTA " & Stamp
-        Dim day = New DateTime(2026, 12, 14, 10, 20, 30)
-        File.WriteAllText(Dir & "nfdd$" & route & "$14_12_26.dll", "fin" & vbCrLf)
-        File.SetLastWriteTime(Dir & "nfdd$" & route & "$14_12_26.dll", day)
+        Dim day = New DateTime(2026, 12, 14, 10, 20, 30), nfdd = Dir & "nfdd$" & route & "$14_12_26.dll"
+        File.WriteAllText(nfdd, "fin" & vbCrLf)
+        File.SetLastWriteTime(nfdd, day)
         File.WriteAllText(Dir & "{" & special & "-NORTHSTAR 2026.12.14.08.00.00fin_de_dia}.sfa", "ruta")
         WaitForRun()
 
         Assert.Contains("Proceso finalizado, Fines de día Cargados: 2", Log())
         Assert.Empty(Directory.GetFiles(Dir))
-        Dim days = Sql("SELECT [ROUTE_ID], [DOC_DATE], [CREATE_DATE], [PRINTED_DOC] FROM [eSFA_Docs].[dbo].[T_COMPLETE_DAY] WHERE [SYSTEM_COMPANY_ID] = 'NORTHSTAR' AND [ROUTE_ID] IN (@p0, @p1) ORDER BY [DOC_DATE]", route, special)
+        Dim days = Sql("SELECT [ROUTE_ID], [DOC_DATE], [CREATE_DATE], [PRINTED_DOC] FROM [eSFA_Docs].[dbo].[T_COMPLETE_DAY] WHERE [SYSTEM_COMPANY_ID] = @p0 AND [ROUTE_ID] IN (@p1, @p2) ORDER BY [DOC_DATE]", "NORTHSTAR", route, special)
         Assert.Equal({special, route}, days.Rows.Cast(Of DataRow).Select(Function(r) r("ROUTE_ID")))
         Assert.Equal(day, days.Rows(1)("DOC_DATE"))
         Assert.Equal(day.Date, days.Rows(1)("CREATE_DATE"))
         Assert.Equal("fin$#", days.Rows(1)("PRINTED_DOC"))
 
         ' The same day again is not inserted but moved to REPETIDOS.
-        File.WriteAllText(Dir & "nfdd$" & route & "$14_12_26.dll", "fin")
-        File.SetLastWriteTime(Dir & "nfdd$" & route & "$14_12_26.dll", day)
+        File.WriteAllText(nfdd, "fin")
+        File.SetLastWriteTime(nfdd, day)
         WaitForRun()
         Assert.Contains("Fines de día Cargados: 0", Log())
         Assert.True(File.Exists(Dir & "REPETIDOS/{" & route & "-NORTHSTAR 2026.12.14.10.20.30fin_de_dia}.sfa"))
@@ -156,8 +156,8 @@ Public Class Form1Tests
     ' The files just dropped start the countdown through the watcher; this waits for the run
     ' that follows and for the form to be idle again.
     Private Sub WaitForRun()
-        Dim runs = CType(Form.Controls("LstProcess"), ListBox).Items.Count
-        WaitFor(Function() CType(Form.Controls("LstProcess"), ListBox).Items.Count > runs AndAlso Status() = "Listo, Esperando Archivos... ")
+        Dim entries = CType(Form.Controls("LstProcess"), ListBox).Items.Count
+        WaitFor(Function() CType(Form.Controls("LstProcess"), ListBox).Items.Count > entries AndAlso Status() = "Listo, Esperando Archivos... ")
     End Sub
 
     Private Sub WaitFor(condition As Func(Of Boolean))
