@@ -62,8 +62,8 @@ Public Class Form1
             Return strContents
         Catch Ex As Exception
             ErrInfo = Ex.Message
-            ' On failure the error is appended to errores.txt in the current directory and an
-            ' empty string is returned. The caller still uploads that empty text.
+            ' On failure the error is appended to errores.txt in the current directory, given back
+            ' in ErrInfo, and an empty string is returned. The callers then leave the file.
             Dim sw As New IO.StreamWriter("errores.txt", True)
             sw.WriteLine(ErrInfo)
             sw.Close()
@@ -137,10 +137,14 @@ Public Class Form1
                     strarray = FileSfa.Name.Split("$")
                     provider = strarray(3)
                     mynumber = strarray(4).Replace(".dll", "")
+                ElseIf FileSfa.Name.LastIndexOf("-") = -1 Then
+                    ' A name in neither layout has no invoice to look up: GetInvoice returns
+                    ' Nothing for it, so the file is skipped and stays.
+                    provider = Nothing
+                    mynumber = Nothing
                 Else
                     ' Only the last "-" splits the name, so the provider part may itself contain
-                    ' "-". "{P-X-7}.dll" gives "P-X" and "7". A name with no "-" makes
-                    ' ChangeCharacter throw, which ends the run.
+                    ' "-". "{P-X-7}.dll" gives "P-X" and "7".
                     input = ChangeCharacter(FileSfa.Name, "^", FileSfa.Name.LastIndexOf("-"))
                     provider = input.Split("^")(0).Replace("{", "")
                     mynumber = input.Split("^")(1).Replace("}", "").Replace(".dll", "")
@@ -151,11 +155,12 @@ Public Class Form1
                 If Not dtInvoice Is Nothing AndAlso dtInvoice.Rows.Count > 0 Then
                     'Documento existente, lo cargo 
                     'Solo si cargo iuno suprimo
-                    fileAttachments = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name))
+                    Dim readError As String = ""
+                    fileAttachments = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name), readError)
                     Try
-                        ' The file is deleted only when the insert reports success. On False it
-                        ' stays and is retried on the next run.
-                        If cData.InsertInDB(dtInvoice.Rows(0), fileAttachments) Then
+                        ' The file is deleted only when it was read and the insert reports
+                        ' success. Otherwise it stays and is retried on the next run.
+                        If readError = "" AndAlso cData.InsertInDB(dtInvoice.Rows(0), fileAttachments) Then
                             FileSfa.Delete()
                             TotalCounter = TotalCounter + 1
                         End If
@@ -216,22 +221,27 @@ Public Class Form1
                 Dim strArray2() As String
                 Dim ProvName, CountryISOCode As String
                 Dim providerDate As DateTime
-                ' The index of the last RouteCompSep is taken from the original name but applied
-                ' to the name after the SpecialString replacement, so both settings must be the
-                ' same length or the "^" lands in the wrong place.
-                eodInput = (ChangeCharacter(FileSfa.Name.Replace(My.Settings.SpecialString, My.Settings.SpecialStringReplace), "^", FileSfa.Name.LastIndexOf(My.Settings.RouteCompSep)))
-                ' After the "^" becomes a space, the split must give exactly provider, country
-                ' code and a "yyyy.MM.dd.HH.mm.ss" stamp, so neither the provider (after
-                ' replacement) nor the country code may contain a space.
-                eodParts = eodInput.Replace("{", "").Replace("^", " ").Replace("fin_de_dia}.sfa", "").Split(" ")
-                ' The provider name gets its SpecialString back, so the lookup and insert use the
-                ' real name.
-                ProvName = eodParts(0).Replace(My.Settings.SpecialStringReplace, My.Settings.SpecialString)
-                CountryISOCode = eodParts(1)
-                strArray2 = eodParts(2).Split(".")
-                ' The six stamp parts become year, month, day, hour, minute and second. A
-                ' malformed part throws here, and the outer Catch ends the whole run.
-                providerDate = New DateTime(CInt(strArray2(0)), CInt(strArray2(1)), CInt(strArray2(2)), CInt(strArray2(3)), CInt(strArray2(4)), CInt(strArray2(5)))
+                Try
+                    ' The index of the last RouteCompSep is taken from the original name but applied
+                    ' to the name after the SpecialString replacement, so both settings must be the
+                    ' same length or the "^" lands in the wrong place.
+                    eodInput = (ChangeCharacter(FileSfa.Name.Replace(My.Settings.SpecialString, My.Settings.SpecialStringReplace), "^", FileSfa.Name.LastIndexOf(My.Settings.RouteCompSep)))
+                    ' After the "^" becomes a space, the split must give exactly provider, country
+                    ' code and a "yyyy.MM.dd.HH.mm.ss" stamp, so neither the provider (after
+                    ' replacement) nor the country code may contain a space.
+                    eodParts = eodInput.Replace("{", "").Replace("^", " ").Replace("fin_de_dia}.sfa", "").Split(" ")
+                    ' The provider name gets its SpecialString back, so the lookup and insert use the
+                    ' real name.
+                    ProvName = eodParts(0).Replace(My.Settings.SpecialStringReplace, My.Settings.SpecialString)
+                    CountryISOCode = eodParts(1)
+                    strArray2 = eodParts(2).Split(".")
+                    ' The six stamp parts become year, month, day, hour, minute and second. A
+                    ' malformed name throws here: it is logged, the file stays and the run goes on.
+                    providerDate = New DateTime(CInt(strArray2(0)), CInt(strArray2(1)), CInt(strArray2(2)), CInt(strArray2(3)), CInt(strArray2(4)), CInt(strArray2(5)))
+                Catch ex As Exception
+                    AddtoList("ERROR: " & ex.Message)
+                    Continue For
+                End Try
 
                 dtCompleteDay = cData.GetCompleteDay(ProvName, CountryISOCode, providerDate)
 
@@ -250,9 +260,10 @@ Public Class Form1
                         End If
                     End Try
                 Else
-                    fileAttachments = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name))
+                    Dim readError As String = ""
+                    fileAttachments = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name), readError)
                     Try
-                        If cData.InsertCompDayInDB(ProvName, CountryISOCode, providerDate, fileAttachments) Then
+                        If readError = "" AndAlso cData.InsertCompDayInDB(ProvName, CountryISOCode, providerDate, fileAttachments) Then
                             FileSfa.Delete()
                             TotalCounter = TotalCounter + 1
                         End If
@@ -304,10 +315,10 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim hwnd As Long
+        Dim hwnd As IntPtr
         'Disable the Windows Close button and/or remove the close item from the system menu
         'Obtain the handle to the system menu
-        hwnd = GetSystemMenu(Me.Handle.ToInt32, 0) ' strip the X off the form
+        hwnd = GetSystemMenu(Me.Handle, 0) ' strip the X off the form
         'Now delete the entry representing the Close item of the system
         'menu
         DeleteMenu(hwnd, SC_CLOSE, MF_BYCOMMAND)
@@ -355,13 +366,13 @@ Public Class Form1
     End Sub
 
     Private Declare Function DeleteMenu Lib "user32.dll" ( _
-      ByVal hMenu As Long, _
-      ByVal lPosition As Long, _
-      ByVal lFlags As Long) As Long
+      ByVal hMenu As IntPtr, _
+      ByVal lPosition As Integer, _
+      ByVal lFlags As Integer) As Integer
 
     Private Declare Function GetSystemMenu Lib "user32.dll" ( _
-      ByVal hWnd As Long, _
-      ByVal bRevert As Long) As Long
+      ByVal hWnd As IntPtr, _
+      ByVal bRevert As Integer) As IntPtr
     Private Const SC_CLOSE As Int32 = &HF060
     Private Const MF_BYCOMMAND As Int32 = &H0
     Public PendingFilesToProcess As Integer = 0
@@ -372,10 +383,12 @@ Public Class Form1
     Private Sub logchange(ByVal source As Object, ByVal e As System.IO.FileSystemEventArgs)
         If e.ChangeType = IO.WatcherChangeTypes.Created Then
 
-            If Not Occupied Then
-                ' Watcher events arrive on a worker thread, so the countdown has to start on the
-                ' UI thread.
-                Me.Invoke(New EventHandler(AddressOf iniciaProceso))
+            If Me.InvokeRequired Then
+                ' Watcher events arrive on a worker thread, so the flags are read and the
+                ' countdown started on the UI thread.
+                Me.Invoke(New IO.FileSystemEventHandler(AddressOf logchange), source, e)
+            ElseIf Not Occupied Then
+                iniciaProceso(Nothing, Nothing)
             Else
                 PendingFilesToProcess = PendingFilesToProcess + 1
             End If
@@ -446,7 +459,7 @@ Public Class Form1
                 ' end-of-day parse finds through RouteCompSep, so that setting must be "-".
                 System.IO.File.Move(IO.Path.Combine(My.Settings.DirToWatch, fileDll.Name), IO.Path.Combine(My.Settings.DirToWatch, "{" & NumberStreet & "-" & My.Settings.Company & " " & loadDate & "." & mytime) & "fin_de_dia}.sfa")
             Catch ex As Exception
-
+                AddtoList("ERROR: " & ex.Message)
             End Try
 
         Next

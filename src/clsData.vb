@@ -128,9 +128,9 @@ Public Class clsData
            ' Nothing values for route or company are sent as empty strings, so they match only
            ' rows stored the same way.
            cmd.Parameters.AddWithValue("@Ruta", If(Ruta, String.Empty))
-           ' DOC_DATE is matched to the second, so only a Fecha with the same time as the one
+           ' DOC_DATE is matched exactly, so only a Fecha with the same time as the one
            ' inserted finds the row.
-           cmd.Parameters.AddWithValue("@Fecha", Format(Fecha, "yyyy-MM-dd HH:mm:ss"))
+           cmd.Parameters.AddWithValue("@Fecha", Fecha)
            cmd.Parameters.AddWithValue("@Empresa", If(Empresa, String.Empty))
            cmd.CommandType = CommandType.Text
            If oInspConnection.State = ConnectionState.Closed Then
@@ -162,10 +162,12 @@ Public Class clsData
                                        & " , @documento ) ", baseConn)
            oCmd.Parameters.AddWithValue("@Empresa", If(Empresa, String.Empty))
            oCmd.Parameters.AddWithValue("@Ruta", If(Ruta, String.Empty))
-           oCmd.Parameters.AddWithValue("@Fecha", Format(Fecha, "yyyy-MM-dd HH:mm:ss"))
+           ' The dates go as datetime values, not text, so the session's date language can't
+           ' swap day and month.
+           oCmd.Parameters.AddWithValue("@Fecha", Fecha)
            ' CREATE_DATE takes Fecha's date part only, not the current time. With Fecha at
            ' 14:30:05, DOC_DATE keeps 14:30:05 and CREATE_DATE gets midnight.
-           oCmd.Parameters.AddWithValue("@FechaCreacion", Format(Fecha, "yyyy-MM-dd"))
+           oCmd.Parameters.AddWithValue("@FechaCreacion", Fecha.Date)
            oCmd.Parameters.AddWithValue("@documento", If(documento, String.Empty))
            If My.Settings.inDebug Then
                Dim sw As New System.IO.StreamWriter("errores.txt", True)

@@ -53,15 +53,22 @@ Public Class Form1Tests
         Dim series = "S" & Stamp
         AddInvoice(Entry, series, 1)
         AddInvoice(Entry + 1, series, 2)
+        AddInvoice(Entry + 2, series, 4)
         ' Latin-1 text, as the handhelds write it, with Windows and Unix line breaks.
         File.WriteAllBytes(Dir & "a$b$c$" & series & "$1.dll", Encoding.GetEncoding(28591).GetBytes("Telefónica" & vbCrLf & "Móviles" & vbLf))
         File.WriteAllText(Dir & "{" & series & "-2}.dll", "Teléfono")
         File.WriteAllText(Dir & "{" & series & "-3}.dll", "none")
+        File.WriteAllText(Dir & "{" & series & "-4}.dll", "locked")
+        ' A name in neither layout stays, as an unknown invoice does.
+        File.WriteAllText(Dir & "nota.dll", "")
         File.Delete("errores.txt")
-        CType(Form.Controls("btnUpload"), Button).PerformClick()
+        ' A document still held open by its writer can't be read: it stays for a later run.
+        Using writer As New FileStream(Dir & "{" & series & "-4}.dll", FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            CType(Form.Controls("btnUpload"), Button).PerformClick()
+        End Using
 
         Assert.Contains("Proceso finalizado, Archivos Cargados: 2", Log())
-        Assert.Equal({"{" & series & "-3}.dll"}, Directory.GetFiles(Dir).Select(Function(f) Path.GetFileName(f)))
+        Assert.Equal({"nota.dll", "{" & series & "-3}.dll", "{" & series & "-4}.dll"}, Directory.GetFiles(Dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
         Dim docs = Sql("SELECT [DOC_NUM], [DOC_DATE], [DOC_TOTAL], [PRINTED_DOC] FROM [eSFA_Docs].[dbo].[T_INVOICE_DOC] WHERE [SERIES] = @p0 ORDER BY [DOC_NUM]", series)
         Assert.Equal(2, docs.Rows.Count)
         Assert.Equal("Telefónica$#Móviles$#", docs.Rows(0)("PRINTED_DOC"))
@@ -70,6 +77,7 @@ Public Class Form1Tests
         Assert.Equal("Teléfono", docs.Rows(1)("PRINTED_DOC"))
         ' With inDebug, each insert's SQL text is appended to errores.txt.
         Assert.Equal(2, Regex.Matches(File.ReadAllText("errores.txt"), "INSERT INTO \[eSFA_Docs\]\.\[dbo\]\.\[T_INVOICE_DOC\]").Count)
+        Assert.Contains("Sharing violation", File.ReadAllText("errores.txt"))
     End Sub
 
     <Fact>
@@ -93,22 +101,31 @@ Public Class Form1Tests
         File.WriteAllText(nfdd, "fin" & vbCrLf)
         File.SetLastWriteTime(nfdd, day)
         File.WriteAllText(Dir & "{" & special & "-NORTHSTAR 2026.12.14.08.00.00fin_de_dia}.sfa", "ruta")
+        ' A stamp with missing parts is left, and the other files are still handled.
+        Dim unstamped = Dir & "{" & route & "-NORTHSTAR 2026.12.14fin_de_dia}.sfa"
+        File.WriteAllText(unstamped, "")
         WaitForRun()
 
         Assert.Contains("Proceso finalizado, Fines de día Cargados: 2", Log())
-        Assert.Empty(Directory.GetFiles(Dir))
+        Assert.Equal({unstamped}, Directory.GetFiles(Dir))
+        File.Delete(unstamped)
         Dim days = Sql("SELECT [ROUTE_ID], [DOC_DATE], [CREATE_DATE], [PRINTED_DOC] FROM [eSFA_Docs].[dbo].[T_COMPLETE_DAY] WHERE [SYSTEM_COMPANY_ID] = @p0 AND [ROUTE_ID] IN (@p1, @p2) ORDER BY [DOC_DATE]", "NORTHSTAR", route, special)
         Assert.Equal({special, route}, days.Rows.Cast(Of DataRow).Select(Function(r) r("ROUTE_ID")))
         Assert.Equal(day, days.Rows(1)("DOC_DATE"))
         Assert.Equal(day.Date, days.Rows(1)("CREATE_DATE"))
         Assert.Equal("fin$#", days.Rows(1)("PRINTED_DOC"))
 
-        ' The same day again is not inserted but moved to REPETIDOS.
+        ' The same day again is not inserted but moved to REPETIDOS. An nfdd file whose new name
+        ' is still taken stays, with the error logged.
+        Dim renamed = "{" & route & "-NORTHSTAR 2026.12.14.10.20.30fin_de_dia}.sfa"
         File.WriteAllText(nfdd, "fin")
         File.SetLastWriteTime(nfdd, day)
+        File.WriteAllText(Dir & renamed, "fin")
         WaitForRun()
         Assert.Contains("Fines de día Cargados: 0", Log())
-        Assert.True(File.Exists(Dir & "REPETIDOS/{" & route & "-NORTHSTAR 2026.12.14.10.20.30fin_de_dia}.sfa"))
+        Assert.Matches("ERROR: .*already exists", Log())
+        Assert.True(File.Exists(Dir & "REPETIDOS/" & renamed))
+        Assert.True(File.Exists(nfdd))
     End Sub
 
     <Fact>

@@ -3,8 +3,8 @@
    manager behind them, so each call reports success and changes nothing. */
 #include <stdint.h>
 
-int64_t GetSystemMenu(int64_t hWnd, int64_t bRevert) { return hWnd; }
+intptr_t GetSystemMenu(intptr_t hWnd, int32_t bRevert) { return hWnd; }
 
-int64_t DeleteMenu(int64_t hMenu, int64_t position, int64_t flags) { return 1; }
+int32_t DeleteMenu(intptr_t hMenu, int32_t position, int32_t flags) { return 1; }
 
 int32_t ShowWindow(intptr_t handle, int32_t nCmdShow) { return 1; }
