@@ -104,17 +104,17 @@ Public Class Form1
 
         Dim Counter As Long = 0
         Dim TotalCounter As Long = 0
-        Dim RegExSkipped As Long = 0
+        Dim SkippedCounter As Long = 0
         checkList()
         Cursor.Current = Cursors.WaitCursor
         PendingFilesToProcess = 0
-        Dim provider As String
-        Dim mynumber As String
-        Dim fileAttachments As String
+        Dim serie As String
+        Dim docNum As String
+        Dim fileContents As String
         Dim input As String
         Dim dtInvoice As DataTable
-        Dim strarray() As String
-        Dim steps As Integer
+        Dim nameParts() As String
+        Dim dollarCount As Integer
 
         Try
             ' This must run before the *.dll listing, so that renamed nfdd files are handled as
@@ -130,55 +130,55 @@ Public Class Form1
             For Each FileSfa In FilesArray
 
                 ' The count of "$" picks the name layout. With four or more, the fourth and fifth
-                ' fields are provider and number, as in "a$b$c$P$7.dll" giving P and 7.
-                steps = FileSfa.Name.Length - FileSfa.Name.Replace("$", "").Length
+                ' fields are series and number, as in "a$b$c$P$7.dll" giving P and 7.
+                dollarCount = FileSfa.Name.Length - FileSfa.Name.Replace("$", "").Length
 
-                If steps > 3 Then
-                    strarray = FileSfa.Name.Split("$")
-                    provider = strarray(3)
-                    mynumber = strarray(4).Replace(".dll", "")
+                If dollarCount > 3 Then
+                    nameParts = FileSfa.Name.Split("$")
+                    serie = nameParts(3)
+                    docNum = nameParts(4).Replace(".dll", "")
                 ElseIf FileSfa.Name.LastIndexOf("-") = -1 Then
                     ' A name in neither layout has no invoice to look up: GetInvoice returns
                     ' Nothing for it, so the file is skipped and stays.
-                    provider = Nothing
-                    mynumber = Nothing
+                    serie = Nothing
+                    docNum = Nothing
                 Else
-                    ' Only the last "-" splits the name, so the provider part may itself contain
+                    ' Only the last "-" splits the name, so the series part may itself contain
                     ' "-". "{P-X-7}.dll" gives "P-X" and "7".
                     input = ChangeCharacter(FileSfa.Name, "^", FileSfa.Name.LastIndexOf("-"))
-                    provider = input.Split("^")(0).Replace("{", "")
-                    mynumber = input.Split("^")(1).Replace("}", "").Replace(".dll", "")
+                    serie = input.Split("^")(0).Replace("{", "")
+                    docNum = input.Split("^")(1).Replace("}", "").Replace(".dll", "")
                 End If
 
-                dtInvoice = cData.GetInvoice(provider, mynumber)
+                dtInvoice = cData.GetInvoice(serie, docNum)
 
                 If Not dtInvoice Is Nothing AndAlso dtInvoice.Rows.Count > 0 Then
                     'Documento existente, lo cargo 
                     'Solo si cargo iuno suprimo
                     Dim readError As String = ""
-                    fileAttachments = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name), readError)
+                    fileContents = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name), readError)
                     Try
                         ' The file is deleted only when it was read and the insert reports
                         ' success. Otherwise it stays and is retried on the next run.
-                        If readError = "" AndAlso cData.InsertInDB(dtInvoice.Rows(0), fileAttachments) Then
+                        If readError = "" AndAlso cData.InsertInDB(dtInvoice.Rows(0), fileContents) Then
                             FileSfa.Delete()
                             TotalCounter = TotalCounter + 1
                         End If
-                    Catch ex4 As System.Exception
-                        AddtoList("ERROR: " & ex4.Message)
+                    Catch insertEx As System.Exception
+                        AddtoList("ERROR: " & insertEx.Message)
                         'Pongo los archivos repetidos en el directorio archivos repetidos
-                        If (ex4.Message.ToUpper.Contains("PRIMARY")) Then
+                        If (insertEx.Message.ToUpper.Contains("PRIMARY")) Then
                             Try
                                 FileSfa.MoveTo(IO.Path.Combine(My.Settings.DirToWatch, IO.Path.Combine(My.Settings.RepeatedDir, FileSfa.Name)))
                                 AddtoList("Archivo: " & FileSfa.Name & " movido a repetidos")
-                            Catch ex5 As Exception
+                            Catch moveEx As Exception
                                 ' If the repeats folder already holds a file of that name, this
                                 ' copy is deleted.
-                                If (ex5.Message.ToUpper.Contains("EXISTS")) Then
+                                If (moveEx.Message.ToUpper.Contains("EXISTS")) Then
                                     FileSfa.Delete()
                                     AddtoList("Archivo: " & FileSfa.Name & " ELIMINADO ya existía")
                                 Else
-                                    AddtoList("ERROR: " & ex5.Message)
+                                    AddtoList("ERROR: " & moveEx.Message)
                                 End If
                             End Try
 
@@ -188,7 +188,7 @@ Public Class Form1
                     End Try
                 Else
                     'NO EXISTE 
-                    RegExSkipped = RegExSkipped + 1
+                    SkippedCounter = SkippedCounter + 1
                 End If
                 Counter = Counter + 1
                 ' The status label is refreshed every 25 files here and every 10 for end-of-day
@@ -261,25 +261,25 @@ Public Class Form1
                     End Try
                 Else
                     Dim readError As String = ""
-                    fileAttachments = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name), readError)
+                    fileContents = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name), readError)
                     Try
-                        If readError = "" AndAlso cData.InsertCompDayInDB(ProvName, CountryISOCode, providerDate, fileAttachments) Then
+                        If readError = "" AndAlso cData.InsertCompDayInDB(ProvName, CountryISOCode, providerDate, fileContents) Then
                             FileSfa.Delete()
                             TotalCounter = TotalCounter + 1
                         End If
-                    Catch ex4 As System.Exception
-                        AddtoList("ERROR: " & ex4.Message)
+                    Catch insertEx As System.Exception
+                        AddtoList("ERROR: " & insertEx.Message)
                         'Pongo los archivos repetidos en el directorio archivos repetidos
-                        If (ex4.Message.ToUpper.Contains("PRIMARY")) Then
+                        If (insertEx.Message.ToUpper.Contains("PRIMARY")) Then
                             Try
                                 FileSfa.MoveTo(IO.Path.Combine(My.Settings.DirToWatch, IO.Path.Combine(My.Settings.RepeatedDir, FileSfa.Name)))
                                 AddtoList("Archivo: " & FileSfa.Name & " movido a repetidos")
-                            Catch ex5 As Exception
-                                If (ex5.Message.ToUpper.Contains("EXISTS")) Then
+                            Catch moveEx As Exception
+                                If (moveEx.Message.ToUpper.Contains("EXISTS")) Then
                                     FileSfa.Delete()
                                     AddtoList("Archivo: " & FileSfa.Name & " ELIMINADO ya existía")
                                 Else
-                                    AddtoList("ERROR: " & ex5.Message)
+                                    AddtoList("ERROR: " & moveEx.Message)
                                 End If
                             End Try
 
