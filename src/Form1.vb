@@ -218,32 +218,32 @@ Public Class Form1
                 Dim dtCompleteDay As DataTable
                 Dim eodInput As String
                 Dim eodParts() As String
-                Dim strArray2() As String
-                Dim ProvName, CountryISOCode As String
-                Dim providerDate As DateTime
+                Dim stampParts() As String
+                Dim Route, Company As String
+                Dim eodDate As DateTime
                 Try
                     ' The index of the last RouteCompSep is taken from the original name but applied
                     ' to the name after the SpecialString replacement, so both settings must be the
                     ' same length or the "^" lands in the wrong place.
                     eodInput = (ChangeCharacter(FileSfa.Name.Replace(My.Settings.SpecialString, My.Settings.SpecialStringReplace), "^", FileSfa.Name.LastIndexOf(My.Settings.RouteCompSep)))
-                    ' After the "^" becomes a space, the split must give exactly provider, country
-                    ' code and a "yyyy.MM.dd.HH.mm.ss" stamp, so neither the provider (after
-                    ' replacement) nor the country code may contain a space.
+                    ' After the "^" becomes a space, the split must give exactly route, company and
+                    ' a "yyyy.MM.dd.HH.mm.ss" stamp, so neither the route (after replacement) nor the
+                    ' company may contain a space.
                     eodParts = eodInput.Replace("{", "").Replace("^", " ").Replace("fin_de_dia}.sfa", "").Split(" ")
-                    ' The provider name gets its SpecialString back, so the lookup and insert use the
-                    ' real name.
-                    ProvName = eodParts(0).Replace(My.Settings.SpecialStringReplace, My.Settings.SpecialString)
-                    CountryISOCode = eodParts(1)
-                    strArray2 = eodParts(2).Split(".")
+                    ' The route gets its SpecialString back, so the lookup and insert use the real
+                    ' name.
+                    Route = eodParts(0).Replace(My.Settings.SpecialStringReplace, My.Settings.SpecialString)
+                    Company = eodParts(1)
+                    stampParts = eodParts(2).Split(".")
                     ' The six stamp parts become year, month, day, hour, minute and second. A
                     ' malformed name throws here: it is logged, the file stays and the run goes on.
-                    providerDate = New DateTime(CInt(strArray2(0)), CInt(strArray2(1)), CInt(strArray2(2)), CInt(strArray2(3)), CInt(strArray2(4)), CInt(strArray2(5)))
+                    eodDate = New DateTime(CInt(stampParts(0)), CInt(stampParts(1)), CInt(stampParts(2)), CInt(stampParts(3)), CInt(stampParts(4)), CInt(stampParts(5)))
                 Catch ex As Exception
                     AddtoList("ERROR: " & ex.Message)
                     Continue For
                 End Try
 
-                dtCompleteDay = cData.GetCompleteDay(ProvName, CountryISOCode, providerDate)
+                dtCompleteDay = cData.GetCompleteDay(Route, Company, eodDate)
 
                 ' An end-of-day file whose day already exists goes straight to repeats and is
                 ' never inserted again.
@@ -263,7 +263,7 @@ Public Class Form1
                     Dim readError As String = ""
                     fileContents = GetFileContents(IO.Path.Combine(My.Settings.DirToWatch, FileSfa.Name), readError)
                     Try
-                        If readError = "" AndAlso cData.InsertCompDayInDB(ProvName, CountryISOCode, providerDate, fileContents) Then
+                        If readError = "" AndAlso cData.InsertCompDayInDB(Route, Company, eodDate, fileContents) Then
                             FileSfa.Delete()
                             TotalCounter = TotalCounter + 1
                         End If
@@ -440,24 +440,22 @@ Public Class Form1
     Private Sub ChangeEoDfn()
         Dim dirInfo As IO.DirectoryInfo = New IO.DirectoryInfo(My.Settings.DirToWatch)
         For Each fileDll As IO.FileInfo In dirInfo.GetFiles("nfdd$*.dll")
-            Dim tmparry() As String
-            Dim tmparry2() As String
+            Dim dateParts() As String
+            Dim nameParts() As String
             Dim loadDate As String
-            Dim NumberStreet As String
-            Dim myDt As DateTime
+            Dim Route As String
             Dim mytime As String
             Try
-                myDt = fileDll.LastWriteTime
-                mytime = myDt.ToString("HH.mm.ss")
-                tmparry2 = fileDll.Name.Split("$")
-                NumberStreet = tmparry2(1)
-                tmparry = tmparry2(2).Replace(".dll", "").Split("_")
-                ' The name looks like "nfdd$<NumberStreet>$dd_MM_yy.dll". The parts are reversed
+                mytime = fileDll.LastWriteTime.ToString("HH.mm.ss")
+                nameParts = fileDll.Name.Split("$")
+                Route = nameParts(1)
+                dateParts = nameParts(2).Replace(".dll", "").Split("_")
+                ' The name looks like "nfdd$<Route>$dd_MM_yy.dll". The parts are reversed
                 ' and "20" is prefixed, so "dd_MM_yy" becomes "20yy.MM.dd".
-                loadDate = "20" & tmparry(2) & "." & tmparry(1) & "." & tmparry(0)
+                loadDate = "20" & dateParts(2) & "." & dateParts(1) & "." & dateParts(0)
                 ' The file's last write time supplies the time. The "-" written here is what the
                 ' end-of-day parse finds through RouteCompSep, so that setting must be "-".
-                System.IO.File.Move(IO.Path.Combine(My.Settings.DirToWatch, fileDll.Name), IO.Path.Combine(My.Settings.DirToWatch, "{" & NumberStreet & "-" & My.Settings.Company & " " & loadDate & "." & mytime) & "fin_de_dia}.sfa")
+                System.IO.File.Move(IO.Path.Combine(My.Settings.DirToWatch, fileDll.Name), IO.Path.Combine(My.Settings.DirToWatch, "{" & Route & "-" & My.Settings.Company & " " & loadDate & "." & mytime) & "fin_de_dia}.sfa")
             Catch ex As Exception
                 AddtoList("ERROR: " & ex.Message)
             End Try
