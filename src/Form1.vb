@@ -315,13 +315,13 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim hwnd As IntPtr
+        Dim hMenu As IntPtr
         'Disable the Windows Close button and/or remove the close item from the system menu
         'Obtain the handle to the system menu
-        hwnd = GetSystemMenu(Me.Handle, 0) ' strip the X off the form
+        hMenu = GetSystemMenu(Me.Handle, 0) ' strip the X off the form
         'Now delete the entry representing the Close item of the system
         'menu
-        DeleteMenu(hwnd, SC_CLOSE, MF_BYCOMMAND)
+        DeleteMenu(hMenu, SC_CLOSE, MF_BYCOMMAND)
         'Check if there is already an instance running for this folder
         Dim title As String = "eSFADocsUploader - " & My.Settings.DirToWatch
         Me.Text = title
