@@ -99,7 +99,6 @@ Public Class Form1
         System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo("en-US")
         Dim dirInfo As IO.DirectoryInfo = New IO.DirectoryInfo(My.Settings.DirToWatch)
         Dim FileSfa As IO.FileInfo
-        Dim FilesArray() As IO.FileInfo
 
 
         Dim Counter As Long = 0
@@ -124,10 +123,9 @@ Public Class Form1
             StatusLbl.Text = ("Procesando... ")
             Me.Refresh()
             Application.DoEvents()
-            FilesArray = dirInfo.GetFiles("*.dll")
 
 
-            For Each FileSfa In FilesArray
+            For Each FileSfa In dirInfo.GetFiles("*.dll")
 
                 ' The count of "$" picks the name layout. With four or more, the fourth and fifth
                 ' fields are series and number, as in "a$b$c$P$7.dll" giving P and 7.
